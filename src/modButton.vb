@@ -1,0 +1,191 @@
+Option Strict Off
+Option Explicit On
+
+Module modButton
+	
+	Public Sub InitButton()
+		With FrmMain
+			.BtnWrite.Visible = True
+			.BtnExit.Visible = True
+		End With
+	End Sub
+	
+	Public Sub ControlEnabledButton(ByVal bWrite As Boolean, ByVal bExit As Boolean)
+		With FrmMain
+			.BtnWrite.Enabled = bWrite
+			.BtnExit.Enabled = bExit
+		End With
+	End Sub
+	
+	Public Sub ControlVisibleButton(ByVal bWrite As Boolean, ByVal bExit As Boolean)
+		With FrmMain
+			.BtnWrite.Visible = bWrite
+			.BtnExit.Visible = bExit
+		End With
+	End Sub
+	
+	Public Sub Btn_Write_Job()
+		Dim lRet As Short
+		Dim strOwnerization As String
+		Dim strAvailableComPort As String
+        Dim strDestination As String
+		Dim intDestination() As Integer
+		Dim bDetectComplete As Boolean
+		Dim j As Integer
+		
+		lRet = 0
+		strOwnerization = ""
+		strAvailableComPort = ""
+		strDestination = ""
+		ReDim intDestination(0)
+		bDetectComplete = False
+		
+		' Any runtime error jumps here and reports lRet as it was last set.
+		On Error GoTo EndOfProcess
+		
+		'(1)Clear messages in the text box.
+		InitDefaultTarget()
+		
+		'(2)Disable buttons.
+		ControlVisibleButton(False, False)
+		ControlVisibleProgressBar(True)
+		
+		'(4)Detect a serial port to connect to MAIN CPU.
+		ControlBarStyleProgressBar(3)
+		PutProgressBarMsg("Now connecting...")
+		'for MP-01X RS232 -> USB
+		If (TmpTarget = 5) Or (TmpTarget = 6) Then
+			For j = 0 To 1
+				If PortDetectJob(TmpTarget, strAvailableComPort) Then
+					strSelectComPort = strAvailableComPort
+					bDetectComplete = True
+					Exit For
+				Else
+					Select Case TmpTarget
+						Case 5
+							TmpTarget = 1
+						Case 6
+							TmpTarget = 3
+					End Select
+				End If
+			Next 
+		Else
+			If PortDetectJob(TmpTarget, strAvailableComPort) Then
+				strSelectComPort = strAvailableComPort
+				bDetectComplete = True
+			End If
+		End If
+		
+		If bDetectComplete Then
+			' TargetType is set only after a port is found, so it may hold the fallback target
+			' rather than the one first chosen.
+			TargetType = TmpTarget
+		Else
+			lRet = 100
+			GoTo EndOfProcess
+		End If
+		ControlBarStyleProgressBar(1)
+		
+		'(5)Read packet of particular address with Fast Boot Command.
+		If GetDestination(strAvailableComPort, intDestination) Then
+			If CheckDestination(strAvailableComPort, intDestination, strDestination) Then
+                strSelectDestination = strDestination
+			Else 
+                ' The text "Nothing" marks that no valid destination was read.
+                strSelectDestination = "Nothing"
+				lRet = 101
+				GoTo EndOfProcess
+			End If
+		Else 'Resend Fast Boot Command
+			'Clear all buffer into serial port.
+			PortClose()
+			' If the first destination read fails, the main CPU is rewritten and the read is tried
+			' once more. A second failure reports 102.
+			If Not ReWrite_MainCPU(TargetType) Then
+				lRet = 102
+				GoTo EndOfProcess
+			End If
+			If GetDestination(strAvailableComPort, intDestination) Then
+				If CheckDestination(strAvailableComPort, intDestination, strDestination) Then
+                    strSelectDestination = strDestination
+				Else 
+                    strSelectDestination = "Nothing"
+					lRet = 101
+					GoTo EndOfProcess
+				End If
+			Else
+				lRet = 102
+				GoTo EndOfProcess
+			End If
+		End If
+		
+		'(8)Write FPGA image where the  main CPU belongs to.
+		'(9)Write RE CPU image.
+		'(10)Reset MAIN CPU.
+		'(11)Send complete message.
+		'Clear all buffer into serial port.
+		PortClose()
+		If Not SubWriteChannelPlan(TargetType, lRet, strSelectDestination) Then
+			lRet = 102
+			GoTo EndOfProcess
+		End If
+		
+		Select Case TargetType
+			Case 1, 3, 4, 5, 6
+				' Target 2 skips the band code and destination check.
+				If Not Check_BandcodeAndDestination(TargetType) Then
+					lRet = 102
+					GoTo EndOfProcess
+				End If
+		End Select
+		
+        ' Steps run in order: main CPU, FPGA (targets 1, 2 and 3 only), remote CPU, then reset.
+        ' The first failure skips the rest and reports 102.
+        If Not SubWriteMainCPU(TargetType, lRet) Then
+            lRet = 102
+        ElseIf ((TargetType = 1) Or _
+            (TargetType = 3) Or _
+            (TargetType = 2)) AndAlso Not SubWriteFPGA(lRet) Then
+            lRet = 102
+        ElseIf Not SubWriteRmCPU(TargetType, lRet) Then
+            lRet = 102
+        ElseIf Not SubResetMainCPU(lRet) Then
+            lRet = 102
+        Else
+            ControlVisibleProgressBar(False)
+            SetProgressBarValue(0)
+            ControlVisibleButton(True, True)
+            PutProgressBarMsg("")
+            Select Case TargetType
+                Case 1
+                    SubMsg(110, "")
+                Case 2
+                    SubMsg(111, "")
+                Case 3
+                    SubMsg(112, "")
+                Case 4
+                    SubMsg(113, "")
+                Case 5
+                    SubMsg(114, "")
+                Case 6
+                    SubMsg(115, "")
+            End Select
+            ' On success this exit skips the error cleanup and shows messages 110 to 115 by target
+            ' instead.
+            Exit Sub
+        End If
+		
+EndOfProcess: 
+		'Clear all buffer into serial port.
+		PortClose()
+		ControlVisibleProgressBar(False)
+		ControlVisibleButton(True, True)
+		PutProgressBarMsg("")
+		SubMsg(lRet, "")
+	End Sub
+	
+	Public Sub Btn_Exit_Job()
+		FrmMain.Close()
+		End
+	End Sub
+End Module

@@ -1,0 +1,144 @@
+Option Strict Off
+Option Explicit On
+
+Module modMsg
+	''' <summary>
+	''' Shows the text for code intMsg in a box titled with the main form's caption and returns the
+	''' pressed button as a Short, for example Ok as 1. If anything throws, control jumps to ErrChk,
+	''' which sets no result, so the function returns 0.
+	''' </summary>
+	Public Function SubMsg(ByRef intMsg As Short, ByRef strMsg As String) As Short
+		Dim msgBuff As String
+		Dim msgStyle As MsgBoxStyle
+		Dim msgTitle As String
+		
+		' msgBuff starts empty and msgStyle starts at 0, which is OkOnly. A code not listed below
+		' therefore shows an empty box with an OK button.
+		msgBuff = ""
+		
+		On Error GoTo ErrChk
+
+		msgTitle = FrmMain.Text
+		
+		' Codes 110 to 115 report a finished update. Codes 100 to 102 report failures with a
+		' Critical icon. Codes 11 and 103 are plain information.
+		Select Case intMsg
+            Case 110
+                msgBuff = "Firmware of DWT-B01 was updated in 1.21." & vbCrLf
+                msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-B01."
+                msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
+
+            Case 111
+                msgBuff = "Firmware of DWR-S01D was updated in 1.10." & vbCrLf
+                msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWR-S01D."
+                msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
+
+            Case 112
+                msgBuff = "Firmware of DWT-P01 was updated in 1.21." & vbCrLf
+                msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-P01."
+                msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
+
+            Case 113
+                msgBuff = "Firmware of DWM-01 was updated in 1.21." & vbCrLf
+                msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWM-01."
+                msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
+
+            Case 114
+                msgBuff = "Firmware of DWT-B01 was updated in 2.11." & vbCrLf
+                msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-B01."
+                msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
+
+            Case 115
+                msgBuff = "Firmware of DWT-P01 was updated in 2.11." & vbCrLf
+                msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-P01."
+                msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
+
+            Case 11
+                ' The selector is the constant 4, so only the Case 4 text is ever used. The same
+                ' holds for every Select Case 4 below.
+                Select Case 4
+                    Case 1
+                        msgBuff = "Version 1.21 Updater for DWT-B01 Version 1.XX unit." & vbCrLf & vbCrLf
+                        msgBuff = msgBuff & "                               and" & vbCrLf & vbCrLf
+                        msgBuff = msgBuff & "Version 2.11 Updater for DWT-B01 Version 2.XX unit."
+                    Case 2
+                        msgBuff = "DWR-S01D Version 1.10 Updater"
+                    Case 3
+                        msgBuff = "Version 1.21 Updater for DWT-P01 Version 1.XX unit." & vbCrLf & vbCrLf
+                        msgBuff = msgBuff & "                               and" & vbCrLf & vbCrLf
+                        msgBuff = msgBuff & "Version 2.11 Updater for DWT-P01 Version 2.XX unit."
+                    Case 4
+                        msgBuff = "DWM-01 Version 1.21 Updater"
+                End Select
+                msgStyle = MsgBoxStyle.OkOnly
+
+            Case 100
+                msgBuff = "Please identify connection between "
+                Select Case 4
+                    Case 1
+                        msgBuff = msgBuff & "DWT-B01"
+                    Case 2
+                        msgBuff = msgBuff & "DWR-S01D"
+                    Case 3
+                        msgBuff = msgBuff & "DWT-P01"
+                    Case 4
+                        msgBuff = msgBuff & "DWM-01"
+                End Select
+                ' vbCrLf splits the message into two lines: check the cable or install the driver.
+                msgBuff = msgBuff & " and PC." & vbCrLf
+                msgBuff = msgBuff & "Or please install USB driver."
+                msgStyle = MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly
+
+            Case 101
+                msgBuff = "Unknown destination was detected."
+                msgStyle = MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly
+
+            Case 102
+                msgBuff = "An error occurred during update. After rebooting "
+                Select Case 4
+                    Case 1
+                        msgBuff = msgBuff & "DWT-B01"
+                    Case 2
+                        msgBuff = msgBuff & "DWR-S01D"
+                    Case 3
+                        msgBuff = msgBuff & "DWT-P01"
+                    Case 4
+                        msgBuff = msgBuff & "DWM-01"
+                End Select
+                msgBuff = msgBuff & ", please update it again."
+                msgStyle = MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly
+
+            Case 103
+                Select Case 4
+                    Case 1
+                        msgBuff = "DWT-B01 Version 1.21/2.11 Updater" & vbCrLf & vbCrLf
+                    Case 2
+                        msgBuff = "DWR-S01D Version 1.10 Updater" & vbCrLf & vbCrLf
+                    Case 3
+                        msgBuff = "DWT-P01 Version 1.21/2.11 Updater" & vbCrLf & vbCrLf
+                    Case 4
+                        msgBuff = "DWM-01 Version 1.21 Updater" & vbCrLf & vbCrLf
+                End Select
+
+                msgBuff = msgBuff & "GUI Version: 1.01" & vbCrLf & vbCrLf
+                msgBuff = msgBuff & "Date: 120529A" & vbCrLf & vbCrLf
+                msgBuff = msgBuff & "Destination: " & strSelectDestination & vbCrLf & vbCrLf
+                ' An empty port name is printed as the word Nothing, so the line never ends blank.
+                msgBuff = msgBuff & "COM Port: "
+                If strSelectComPort <> "" Then
+                    msgBuff = msgBuff & strSelectComPort
+                Else
+                    msgBuff = msgBuff & "Nothing"
+                End If
+
+                msgStyle = MsgBoxStyle.OkOnly
+        End Select
+		
+		' MsgBox returns a MsgBoxResult, which is narrowed to Short here.
+		SubMsg = MsgBox(msgBuff, msgStyle, msgTitle)
+		
+		Exit Function
+ErrChk: 
+		
+	End Function
+End Module

@@ -1,0 +1,46 @@
+Option Strict Off
+Option Explicit On
+
+Module modProgressBar
+	''' <summary>
+	''' Clears the bar and hides it, so the next run starts from 0.
+	''' </summary>
+	Public Sub InitProgressBar()
+		FrmMain.PrgBarUpdate.Value = 0
+		FrmMain.PrgBarUpdate.Visible = False
+	End Sub
+	
+	''' <summary>
+	''' Style 1 is Blocks, 2 is Continuous and 3 is Marquee. Any other value leaves the style
+	''' unchanged.
+	''' </summary>
+	Public Sub ControlBarStyleProgressBar(ByVal style As Integer)
+		Select Case style
+			Case 1
+				FrmMain.PrgBarUpdate.Style = System.Windows.Forms.ProgressBarStyle.Blocks
+			Case 2
+				FrmMain.PrgBarUpdate.Style = System.Windows.Forms.ProgressBarStyle.Continuous
+			Case 3
+				FrmMain.PrgBarUpdate.Style = System.Windows.Forms.ProgressBarStyle.Marquee
+		End Select
+	End Sub
+	
+	Public Sub ControlVisibleProgressBar(ByVal bVisible As Boolean)
+		FrmMain.PrgBarUpdate.Visible = bVisible
+	End Sub
+	
+	''' <summary>
+	''' Throws if val is outside the bar's Minimum to Maximum range.
+	''' </summary>
+	Public Sub SetProgressBarValue(ByVal val As Integer)
+		FrmMain.PrgBarUpdate.Value = val
+	End Sub
+	
+	Public Sub InitProgressBarMsg()
+		FrmMain.LblProgress.Text = ""
+	End Sub
+	
+	Public Sub PutProgressBarMsg(ByVal strMsg As String)
+		FrmMain.LblProgress.Text = strMsg
+	End Sub
+End Module

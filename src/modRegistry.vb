@@ -1,0 +1,214 @@
+Option Strict Off
+Option Explicit On
+
+Imports Microsoft.Win32
+
+Module modRegistry
+	''' <summary>
+	''' Fills pStrKey with the instance subkey names under the USB hardware key chosen by tmpTgt. A
+	''' tmpTgt outside 1 to 6 returns False and leaves pStrKey untouched.
+	''' </summary>
+	Public Function GetRegistrySubKey(ByVal tmpTgt As Short, ByVal path As String, ByRef pStrKey() As String) As Boolean
+		Dim subKey As String
+		Dim ret As Boolean
+		Dim ipRegistry As RegistryKey
+		
+		ret = False
+		
+		On Error GoTo Err_Func
+		
+		subKey = path
+		
+		Select Case tmpTgt
+			Case 1
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_0363\"
+				
+			Case 2
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_0364\"
+				
+			Case 3
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_03d2\"
+				
+			Case 4
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_03f5\"
+				
+			Case 5
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_04c5\"
+
+			Case 6
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_04ec\"
+
+			Case Else
+				ret = False
+				
+		End Select
+
+		If ret = True Then
+			Dim data() As String
+			
+			ipRegistry = Registry.LocalMachine.OpenSubKey(subKey)
+			
+			' If the key is absent, OpenSubKey returns Nothing and this call throws. Err_Func then
+			' returns False.
+			data = ipRegistry.GetSubKeyNames()
+			
+			ReDim pStrKey(UBound(data))
+			pStrKey = data
+			
+			ipRegistry.Close()
+		End If
+		
+		GetRegistrySubKey = ret
+		
+		Exit Function
+		
+Err_Func: 
+		
+		GetRegistrySubKey = False
+		Exit Function
+	End Function
+	
+	''' <summary>
+	''' Returns one port name per entry of strKey, at the same index, so pStrVal always has the same
+	''' bounds as strKey.
+	''' </summary>
+	Public Function GetRegistryValue(ByVal tmpTgt As Short, ByVal path As String, ByVal strKey() As String, ByRef pStrVal() As String) As Boolean
+		Dim subKey As String
+		Dim ret As Boolean
+		Dim keyDeviceDescriptor As String
+		Dim ipRegistry As RegistryKey
+		
+		Dim keyPortName As String
+		Dim i As Integer
+		
+		ReDim pStrVal(UBound(strKey))
+		
+		ret = False
+		
+		On Error GoTo Err_Func
+		
+		subKey = path
+		
+		Select Case tmpTgt
+			Case 1
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_0363\"
+				
+			Case 2
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_0364\"
+				
+			Case 3
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_03d2\"
+				
+			Case 4
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_03f5\"
+				
+			Case 5
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_04c5\"
+
+			Case 6
+				ret = True
+				subKey = subKey & "\Vid_054c&Pid_04ec\"
+
+			Case Else
+				ret = False
+				
+		End Select
+
+        For i = 0 To UBound(strKey)
+            Dim tmpSubKey As String
+            tmpSubKey = subKey & strKey(i)
+            ipRegistry = Registry.LocalMachine.OpenSubKey(tmpSubKey)
+
+            ' A missing DeviceDesc gives Nothing. Contains then throws inside
+            ' is_OK_DeviceDescriptor, which reports False.
+            keyDeviceDescriptor = CType(ipRegistry.GetValue("DeviceDesc"), String)
+            ipRegistry.Close()
+
+            If is_OK_DeviceDescriptor(tmpTgt, keyDeviceDescriptor) = True Then
+                tmpSubKey = tmpSubKey & "\Device Parameters"
+                ipRegistry = Registry.LocalMachine.OpenSubKey(tmpSubKey)
+                ' Any missing key or value here aborts the whole call with False, even if earlier
+                ' entries matched.
+                keyPortName = CType(ipRegistry.GetValue("PortName"), String)
+                ipRegistry.Close()
+
+                pStrVal(i) = keyPortName
+            Else
+                ' Entries with a different device description get an empty string, which keeps the
+                ' indexes aligned.
+                pStrVal(i) = ""
+            End If
+        Next
+		
+		GetRegistryValue = ret
+		
+		Exit Function
+		
+Err_Func: 
+		
+		GetRegistryValue = False
+		Exit Function
+		
+	End Function
+	
+	Private Function is_OK_DeviceDescriptor(ByVal tmpTgt As Short, ByVal strDeviceDescriptor As String) As Boolean
+		
+		Dim liValue As Boolean
+		Dim strPresetDeviceDescriptor As String
+
+        strPresetDeviceDescriptor = ""
+		liValue = False
+		
+		On Error GoTo Err_Func
+		
+		Select Case tmpTgt
+			
+			' Selectors 1, 3, 5 and 6 share the transmitter description, 2 uses the receiver one
+			' and 4 the microphone one.
+			Case 1, 3, 5, 6
+				liValue = True
+				strPresetDeviceDescriptor = "Sony Digital Wireless Transmitter"
+				
+			Case 2
+				liValue = True
+				strPresetDeviceDescriptor = "Sony Digital Wireless Receiver"
+				
+			Case 4
+				liValue = True
+				strPresetDeviceDescriptor = "Sony Digital Wireless Microphone"
+				
+			Case Else
+				liValue = False
+		End Select
+		
+		If liValue = True Then
+            ' Uses Contains rather than equality, so the stored description may carry extra text
+            ' around the expected one.
+            If strDeviceDescriptor.Contains(strPresetDeviceDescriptor) = False Then
+                liValue = False
+            End If
+        End If
+		
+		is_OK_DeviceDescriptor = liValue
+		
+		Exit Function
+		
+Err_Func: 
+		
+		is_OK_DeviceDescriptor = False
+		Exit Function
+		
+	End Function
+	
+End Module
