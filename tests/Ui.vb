@@ -38,7 +38,8 @@ Friend Module Ui
                     failure = ex
                 Finally
                     watch.Dispose()
-                    Main.Dispose()
+                    Main.Close()
+                    Application.DoEvents()
                 End Try
             End Sub)
         ui.SetApartmentState(ApartmentState.STA)
