@@ -20,7 +20,7 @@ Module Unit
 
     Sub Main(ByVal args As String())
         For Each memory In {TxEeprom, MainEeprom, MainFlash, RmFlash}
-            Erase255(memory, 0, memory.Length)
+            Blank(memory, 0, memory.Length)
         Next
         LoadHex(args(1))
         BootLoader = args.Contains("--boot-loader")
@@ -41,7 +41,7 @@ Module Unit
         Loop
     End Sub
 
-    Private Sub Erase255(ByVal memory As Byte(), ByVal start As Integer, ByVal count As Integer)
+    Private Sub Blank(ByVal memory As Byte(), ByVal start As Integer, ByVal count As Integer)
         For i = start To start + count - 1
             memory(i) = &HFF
         Next
@@ -79,7 +79,7 @@ Module Unit
             Case &H501 ' main CPU flash: erase the page; N when it was already blank
                 Dim start = Address(Take(input, 3))
                 If MainFlash.Skip(start).Take(MAIN_CPU_PAGE_SIZE).All(Function(b) b = &HFF) Then reply(0) = NAK
-                Erase255(MainFlash, start, MAIN_CPU_PAGE_SIZE)
+                Blank(MainFlash, start, MAIN_CPU_PAGE_SIZE)
             Case &H503 ' main CPU flash: write 256; a write clears bits only, as flash does
                 Program(MainFlash, Take(input, 3 + MAIN_CPU_PAGE_SIZE))
             Case &H504 ' main CPU flash: read 256
@@ -90,7 +90,7 @@ Module Unit
                 BootLoader = False
             Case &H200 ' RF remote CPU: flash type
             Case &H202 ' RF remote CPU: bulk erase
-                Erase255(RmFlash, 0, RmFlash.Length)
+                Blank(RmFlash, 0, RmFlash.Length)
             Case &H203 ' RF remote CPU: write 256
                 Program(RmFlash, Take(input, 3 + MAIN_CPU_PAGE_SIZE))
             Case Else
