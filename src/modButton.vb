@@ -40,8 +40,8 @@ Module modButton
 		ReDim intDestination(0)
 		bDetectComplete = False
 		
-		' Any runtime error jumps here and reports lRet as it was last set.
-		On Error GoTo EndOfProcess
+		' Any runtime error reports 102, the update error, through ErrorOfProcess.
+		On Error GoTo ErrorOfProcess
 		
 		'(1)Clear messages in the text box.
 		InitDefaultTarget()
@@ -182,6 +182,11 @@ EndOfProcess:
 		ControlVisibleButton(True, True)
 		PutProgressBarMsg("")
 		SubMsg(lRet, "")
+		Exit Sub
+
+ErrorOfProcess:
+		lRet = 102
+		GoTo EndOfProcess
 	End Sub
 	
 	Public Sub Btn_Exit_Job()

@@ -1142,7 +1142,7 @@ ErrHandl:
 
         snd(0) = &H2
         snd(1) = &H0
-        snd(2) = &H22
+        snd(2) = &H24
         snd(3) = &H3
 
         Select Case Target
@@ -1456,7 +1456,7 @@ ErrHandl:
 
         snd(0) = &H2
         snd(1) = &H0
-        snd(2) = &H2
+        snd(2) = &H5
         snd(3) = &H5 '0x05:FLASHROM 書き込み先メイン CPU
         snd(4) = &H1
 

@@ -34,7 +34,14 @@ Module Unit
             If stx < 0 Then Exit Do
             If stx <> &H2 Then Continue Do
             Dim head = Take(input, 4)
-            Dim reply = Answer(input, head(2), head(3), head(0) * 256 + head(1))
+            ' The count covers group, command and the body; a body too short for its command is refused.
+            Dim body = New MemoryStream(Take(input, Math.Max(head(0) * 256 + head(1) - 2, 0)))
+            Dim reply As List(Of Byte)
+            Try
+                reply = Answer(body, head(2), head(3))
+            Catch ex As EndOfStreamException
+                reply = New List(Of Byte) From {NAK}
+            End Try
             Dim frame = New Byte() {&H2, CByte(reply.Count \ 256), CByte(reply.Count Mod 256)}.Concat(reply).ToArray()
             output.Write(frame, 0, frame.Length)
             output.Flush()
@@ -58,10 +65,10 @@ Module Unit
     End Function
 
     ''' <summary>
-    ''' Reads the rest of one frame and acts on it. Group and command decide how many bytes follow,
-    ''' since not every sender's count says so. Returns the status byte and the data to send back.
+    ''' Acts on one frame, whose body after group and command is input. Returns the status byte
+    ''' and the data to send back.
     ''' </summary>
-    Private Function Answer(ByVal input As Stream, ByVal group As Byte, ByVal command As Byte, ByVal count As Integer) As List(Of Byte)
+    Private Function Answer(ByVal input As Stream, ByVal group As Byte, ByVal command As Byte) As List(Of Byte)
         Dim reply As New List(Of Byte) From {ACK}
         Select Case group * 256 + command
             Case &H309 ' transmitter EEPROM: read 32, address high byte first
@@ -94,7 +101,6 @@ Module Unit
             Case &H203 ' RF remote CPU: write 256
                 Program(RmFlash, Take(input, 3 + MAIN_CPU_PAGE_SIZE))
             Case Else
-                Take(input, Math.Max(count - 2, 0))
                 reply(0) = NAK
         End Select
         ' In the boot loader the main program's EEPROM group is not served.
