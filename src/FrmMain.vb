@@ -33,7 +33,7 @@ Public Class FrmMain
         If (keyState = 1) Then
             ' Reset first so another double-click needs Ctrl pressed again.
             keyState = 0
-            Call SubMsg(103, "")
+            Call SubMsg(MSG_VERSION_DETAIL, "")
         End If
     End Sub
 #End Region
@@ -93,7 +93,7 @@ Public Class FrmMain
 
 #Region "Menu"
     Private Sub GUIVersionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles GUIVersionToolStripMenuItem.Click
-        Call SubMsg(11, "")
+        Call SubMsg(MSG_VERSION, "")
     End Sub
 #End Region
 

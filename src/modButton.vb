@@ -81,7 +81,7 @@ Module modButton
 			' rather than the one first chosen.
 			TargetType = TmpTarget
 		Else
-			lRet = 100
+			lRet = MSG_ERR_CONNECT
 			GoTo EndOfProcess
 		End If
 		ControlBarStyleProgressBar(1)
@@ -93,7 +93,7 @@ Module modButton
 			Else 
                 ' The text "Nothing" marks that no valid destination was read.
                 strSelectDestination = "Nothing"
-				lRet = 101
+				lRet = MSG_ERR_DESTINATION
 				GoTo EndOfProcess
 			End If
 		Else 'Resend Fast Boot Command
@@ -102,7 +102,7 @@ Module modButton
 			' If the first destination read fails, the main CPU is rewritten and the read is tried
 			' once more. A second failure reports 102.
 			If Not ReWrite_MainCPU(TargetType) Then
-				lRet = 102
+				lRet = MSG_ERR_UPDATE
 				GoTo EndOfProcess
 			End If
 			If GetDestination(strAvailableComPort, intDestination) Then
@@ -110,11 +110,11 @@ Module modButton
                     strSelectDestination = strDestination
 				Else 
                     strSelectDestination = "Nothing"
-					lRet = 101
+					lRet = MSG_ERR_DESTINATION
 					GoTo EndOfProcess
 				End If
 			Else
-				lRet = 102
+				lRet = MSG_ERR_UPDATE
 				GoTo EndOfProcess
 			End If
 		End If
@@ -126,7 +126,7 @@ Module modButton
 		'Clear all buffer into serial port.
 		PortClose()
 		If Not SubWriteChannelPlan(TargetType, lRet, strSelectDestination) Then
-			lRet = 102
+			lRet = MSG_ERR_UPDATE
 			GoTo EndOfProcess
 		End If
 		
@@ -134,7 +134,7 @@ Module modButton
 			Case 1, 3, 4, 5, 6
 				' Target 2 skips the band code and destination check.
 				If Not Check_BandcodeAndDestination(TargetType) Then
-					lRet = 102
+					lRet = MSG_ERR_UPDATE
 					GoTo EndOfProcess
 				End If
 		End Select
@@ -142,15 +142,15 @@ Module modButton
         ' Steps run in order: main CPU, FPGA (targets 1, 2 and 3 only), remote CPU, then reset.
         ' The first failure skips the rest and reports 102.
         If Not SubWriteMainCPU(TargetType, lRet) Then
-            lRet = 102
+            lRet = MSG_ERR_UPDATE
         ElseIf ((TargetType = 1) Or _
             (TargetType = 3) Or _
             (TargetType = 2)) AndAlso Not SubWriteFPGA(lRet) Then
-            lRet = 102
+            lRet = MSG_ERR_UPDATE
         ElseIf Not SubWriteRmCPU(TargetType, lRet) Then
-            lRet = 102
+            lRet = MSG_ERR_UPDATE
         ElseIf Not SubResetMainCPU(lRet) Then
-            lRet = 102
+            lRet = MSG_ERR_UPDATE
         Else
             ControlVisibleProgressBar(False)
             SetProgressBarValue(0)
@@ -158,17 +158,17 @@ Module modButton
             PutProgressBarMsg("")
             Select Case TargetType
                 Case 1
-                    SubMsg(110, "")
+                    SubMsg(MSG_COMPLETE_DWT_B01, "")
                 Case 2
-                    SubMsg(111, "")
+                    SubMsg(MSG_COMPLETE_DWR_S01D, "")
                 Case 3
-                    SubMsg(112, "")
+                    SubMsg(MSG_COMPLETE_DWT_P01, "")
                 Case 4
-                    SubMsg(113, "")
+                    SubMsg(MSG_COMPLETE_DWM_01, "")
                 Case 5
-                    SubMsg(114, "")
+                    SubMsg(MSG_COMPLETE_DWT_B01_E, "")
                 Case 6
-                    SubMsg(115, "")
+                    SubMsg(MSG_COMPLETE_DWT_P01_E, "")
             End Select
             ' On success this exit skips the error cleanup and shows messages 110 to 115 by target
             ' instead.
@@ -185,7 +185,7 @@ EndOfProcess:
 		Exit Sub
 
 ErrorOfProcess:
-		lRet = 102
+		lRet = MSG_ERR_UPDATE
 		GoTo EndOfProcess
 	End Sub
 	

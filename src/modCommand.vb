@@ -297,7 +297,7 @@ ErrHandl:
         Dim fileCategory As Integer
 
         On Error GoTo ErrHandl
-        pErrCode = 21
+        pErrCode = MSG_ERR_CH_DEST
 
         '**********************************************
         '波形データファイル読込み
@@ -325,7 +325,7 @@ ErrHandl:
                 Exit Function
         End Select
 
-        pErrCode = 38
+        pErrCode = MSG_ERR_RESOURCE_READ
         If Read_Resource_Channel_Plan(tgt, fileCategory) = False Then
             Exit Function
         End If
@@ -333,7 +333,7 @@ ErrHandl:
         '**********************************************
         'COMPORT OPEN
         '**********************************************
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If PortOpen("38400,N,8,1", 1) = False Then
             Exit Function
         End If
@@ -392,7 +392,7 @@ ErrHandl:
         Dim page As Int32
 
         On Error GoTo ErrHandl
-        pErrCode = 24
+        pErrCode = MSG_ERR_FPGA_READ
 
         '**********************************************
         '波形データファイル読込み
@@ -404,7 +404,7 @@ ErrHandl:
         '**********************************************
         'COMPORT OPEN
         '**********************************************
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If PortOpen("38400,N,8,1", 1) = False Then
             Exit Function
         End If
@@ -412,7 +412,7 @@ ErrHandl:
         '**********************************************
         'FPGA VENDOR READ
         '**********************************************
-        pErrCode = 27
+        pErrCode = MSG_ERR_FPGA_READ_FLASHTYPE
         If subSendReadFlashType() = False Then
             Exit Function
         End If
@@ -422,7 +422,7 @@ ErrHandl:
         '**********************************************
         SetProgressBarValue(0)
         PutProgressBarMsg("FPGA Update :" & vbCrLf & "Erasing old data ...")
-        pErrCode = 25
+        pErrCode = MSG_ERR_FPGA_ERASE
         ' Erases sectors 0 to 15 with one command each; the sector number goes in byte 5. Progress
         ' reaches 100 at sector 15.
         For sector = 0 To 15
@@ -437,7 +437,7 @@ ErrHandl:
         '**********************************************
         SetProgressBarValue(0)
         PutProgressBarMsg("FPGA Update :" & vbCrLf & "Writing new data ...")
-        pErrCode = 26
+        pErrCode = MSG_ERR_FPGA_WRITE
         For page = UBound(FlashRom) To 0 Step -1
             If subSendPageData(page) = False Then
                 Exit Function
@@ -463,7 +463,7 @@ ErrHandl:
         Dim page As Integer
 
         On Error GoTo ErrHandl
-        pErrCode = 28
+        pErrCode = MSG_ERR_RM_READ
 
         '**********************************************
         '波形データファイル読込み
@@ -475,7 +475,7 @@ ErrHandl:
         '**********************************************
         'COMPORT OPEN
         '**********************************************
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If PortOpen("38400,N,8,1", 1) = False Then
             Exit Function
         End If
@@ -483,7 +483,7 @@ ErrHandl:
         '**********************************************
         'RM CPU FLASH TYPE READ
         '**********************************************
-        pErrCode = 31
+        pErrCode = MSG_ERR_RM_READ_FLASHTYPE
         If subSendReadFlashTypeForRM() = False Then
             Exit Function
         End If
@@ -492,7 +492,7 @@ ErrHandl:
         'RM CPU ERASE
         '**********************************************
         PutProgressBarMsg("RF REMOTE CPU Update :" & vbCrLf & "Erasing old data ...")
-        pErrCode = 29
+        pErrCode = MSG_ERR_RM_ERASE
         If subSendBulkEraseForRM() = False Then
             Exit Function
         End If
@@ -502,7 +502,7 @@ ErrHandl:
         '**********************************************
         SetProgressBarValue(0)
         PutProgressBarMsg("RF REMOTE CPU Update :" & vbCrLf & "Writing new data ...")
-        pErrCode = 30
+        pErrCode = MSG_ERR_RM_WRITE
         For page = UBound(FlashRom) To 0 Step -1
             If subSendPageDataForRM(page) = False Then
                 Exit Function
@@ -534,7 +534,7 @@ ErrHandl:
         Dim page As Integer
 
         On Error GoTo ErrHandl
-        pErrCode = 32
+        pErrCode = MSG_ERR_CPU_READ
 
         '**********************************************
         '波形データファイル読込み
@@ -546,14 +546,14 @@ ErrHandl:
         '**********************************************
         'COMPORT OPEN
         '**********************************************
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If PortOpen("38400,N,8,1", 1) = False Then
             Exit Function
         End If
 
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Entring to boot loader mode ...")
-        pErrCode = 35
+        pErrCode = MSG_ERR_CPU_BOOT1
         ' Mode 8 sends command 0x0C. The port is then closed and reopened by waitComPort, which
         ' waits about 5 seconds first. A failure to reopen reports code 20.
         If subSendEnterBootLoaderForMainCpu(8) = False Then
@@ -561,7 +561,7 @@ ErrHandl:
         End If
         Call PortClose()
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
 
         If waitComPort() = False Then
             Exit Function
@@ -570,7 +570,7 @@ ErrHandl:
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Erasing old data ...")
         'ERASE PAGE 0 to 479
-        pErrCode = 39
+        pErrCode = MSG_ERR_CPU_ERASE
         ' Pages 0 to 479 (0x1DF) cover addresses 0x000000 to 0x01DFFF, that is 480 × 256 = 122880
         ' bytes.
         For page = 0 To &H1DF
@@ -604,7 +604,7 @@ err:
 
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Writing new data ...")
-        pErrCode = 34
+        pErrCode = MSG_ERR_CPU_WRITE
         ' Pages are sent from the highest index down to 0, so page 0 is written last. Progress
         ' runs from 0 to 100 as the index falls.
         For page = UBound(FlashRom) To 0 Step -1
@@ -616,7 +616,7 @@ err:
 
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Reading data ...")
-        pErrCode = 37
+        pErrCode = MSG_ERR_CPU_READ_FLASH
         ' The whole image is read into ReadFlashRom before any comparison. The check below pairs
         ' pages by index, so ReadFlashRom must have at least as many pages as FlashRom.
         For page = UBound(ReadFlashRom) To 0 Step -1
@@ -626,7 +626,7 @@ err:
             SetProgressBarValue(((UBound(ReadFlashRom) - page) / UBound(ReadFlashRom)) * 100)
         Next
 
-        pErrCode = 33
+        pErrCode = MSG_ERR_CPU_VERIFY
         For pageLoop = 0 To UBound(FlashRom)
             '★★★★★のシリアルコマンドPCの書き込みデータ、読出し時の返信は1ページ256バイト固定
             For dataLoop = 0 To UBound(FlashRom(0).data)
@@ -638,7 +638,7 @@ err:
 
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
-        pErrCode = 36
+        pErrCode = MSG_ERR_CPU_BOOT2
         ' Mode 9 sends command 0x0B. The port is then closed, reopened after the same wait, and
         ' closed again before True is returned.
         If subSendEnterBootLoaderForMainCpu(9) = False Then
@@ -646,7 +646,7 @@ err:
         End If
         Call PortClose()
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
 
         If waitComPort() = False Then
             Exit Function
@@ -668,25 +668,25 @@ ErrHandl:
 
         On Error GoTo ErrHandl
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If PortOpen("38400,N,8,1", 1) = False Then
             Exit Function
         End If
 
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
-        pErrCode = 35
+        pErrCode = MSG_ERR_CPU_BOOT1
         If subSendEnterBootLoaderForMainCpu(8) = False Then
             Exit Function
         End If
         Call PortClose()
 
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If waitComPort() = False Then
             Exit Function
         End If
 
-        pErrCode = 36
+        pErrCode = MSG_ERR_CPU_BOOT2
         If subSendEnterBootLoaderForMainCpu(9) = False Then
             Exit Function
         End If
@@ -1101,7 +1101,7 @@ ErrHandl:
             Case 1, 3, 4, 5, 6
                 Target = 4
                 For page = UBound(Eeprom) To 0 Step -1
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(page) = False Then
                         Exit Function
                     End If
@@ -1111,13 +1111,13 @@ ErrHandl:
                 For page = UBound(Eeprom) To 0 Step -1
                     '親機の書き込み
                     Target = 5
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(page) = False Then
                         Exit Function
                     End If
                     '子機の書き込み(1番)
                     Target = 6
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(page) = False Then
                         Exit Function
                     End If
@@ -1197,7 +1197,7 @@ ErrHandl:
             Case 1, 3, 4, 5, 6
                 Target = 4
                 For page = 0 To UBound(Eeprom)
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(page, pReadEep1) = False Then
                         Exit Function
                     End If
@@ -1206,12 +1206,12 @@ ErrHandl:
             Case 2
                 For page = 0 To UBound(Eeprom)
                     Target = 5
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(page, pReadEep1) = False Then
                         Exit Function
                     End If
                     Target = 6
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     '子機読み込み(1番)
                     If subSendReadPageDataForChannelPlan(page, pReadEep2) = False Then
                         Exit Function

@@ -23,37 +23,37 @@ Module modMsg
 		' Codes 110 to 115 report a finished update. Codes 100 to 102 report failures with a
 		' Critical icon. Codes 11 and 103 are plain information.
 		Select Case intMsg
-            Case 110
+            Case MSG_COMPLETE_DWT_B01
                 msgBuff = "Firmware of DWT-B01 was updated in 1.21." & vbCrLf
                 msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-B01."
                 msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
 
-            Case 111
+            Case MSG_COMPLETE_DWR_S01D
                 msgBuff = "Firmware of DWR-S01D was updated in 1.10." & vbCrLf
                 msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWR-S01D."
                 msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
 
-            Case 112
+            Case MSG_COMPLETE_DWT_P01
                 msgBuff = "Firmware of DWT-P01 was updated in 1.21." & vbCrLf
                 msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-P01."
                 msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
 
-            Case 113
+            Case MSG_COMPLETE_DWM_01
                 msgBuff = "Firmware of DWM-01 was updated in 1.21." & vbCrLf
                 msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWM-01."
                 msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
 
-            Case 114
+            Case MSG_COMPLETE_DWT_B01_E
                 msgBuff = "Firmware of DWT-B01 was updated in 2.11." & vbCrLf
                 msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-B01."
                 msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
 
-            Case 115
+            Case MSG_COMPLETE_DWT_P01_E
                 msgBuff = "Firmware of DWT-P01 was updated in 2.11." & vbCrLf
                 msgBuff = msgBuff & "Please confirm a version from a VERSION menu of DWT-P01."
                 msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
 
-            Case 11
+            Case MSG_VERSION
                 ' The selector is the constant 4, so only the Case 4 text is ever used. The same
                 ' holds for every Select Case 4 below.
                 Select Case 4
@@ -72,7 +72,7 @@ Module modMsg
                 End Select
                 msgStyle = MsgBoxStyle.OkOnly
 
-            Case 100
+            Case MSG_ERR_CONNECT
                 msgBuff = "Please identify connection between "
                 Select Case 4
                     Case 1
@@ -89,11 +89,11 @@ Module modMsg
                 msgBuff = msgBuff & "Or please install USB driver."
                 msgStyle = MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly
 
-            Case 101
+            Case MSG_ERR_DESTINATION
                 msgBuff = "Unknown destination was detected."
                 msgStyle = MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly
 
-            Case 102
+            Case MSG_ERR_UPDATE
                 msgBuff = "An error occurred during update. After rebooting "
                 Select Case 4
                     Case 1
@@ -108,7 +108,7 @@ Module modMsg
                 msgBuff = msgBuff & ", please update it again."
                 msgStyle = MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly
 
-            Case 103
+            Case MSG_VERSION_DETAIL
                 Select Case 4
                     Case 1
                         msgBuff = "DWT-B01 Version 1.21/2.11 Updater" & vbCrLf & vbCrLf
