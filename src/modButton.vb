@@ -54,7 +54,7 @@ Module modButton
 		ControlBarStyleProgressBar(3)
 		PutProgressBarMsg("Now connecting...")
 		'for MP-01X RS232 -> USB
-		If (TmpTarget = 5) Or (TmpTarget = 6) Then
+		If (TmpTarget = TARGET_DWT_B01_E) Or (TmpTarget = TARGET_DWT_P01_E) Then
 			For j = 0 To 1
 				If PortDetectJob(TmpTarget, strAvailableComPort) Then
 					strSelectComPort = strAvailableComPort
@@ -62,10 +62,10 @@ Module modButton
 					Exit For
 				Else
 					Select Case TmpTarget
-						Case 5
-							TmpTarget = 1
-						Case 6
-							TmpTarget = 3
+						Case TARGET_DWT_B01_E
+							TmpTarget = TARGET_DWT_B01
+						Case TARGET_DWT_P01_E
+							TmpTarget = TARGET_DWT_P01
 					End Select
 				End If
 			Next 
@@ -131,21 +131,21 @@ Module modButton
 		End If
 		
 		Select Case TargetType
-			Case 1, 3, 4, 5, 6
-				' Target 2 skips the band code and destination check.
+			Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
+				' TARGET_DWR_S01D skips the band code and destination check.
 				If Not Check_BandcodeAndDestination(TargetType) Then
 					lRet = MSG_ERR_UPDATE
 					GoTo EndOfProcess
 				End If
 		End Select
 		
-        ' Steps run in order: main CPU, FPGA (targets 1, 2 and 3 only), remote CPU, then reset.
-        ' The first failure skips the rest and reports 102.
+        ' Steps run in order: main CPU, FPGA (DWT-B01, DWR-S01D and DWT-P01 only), remote CPU,
+        ' then reset. The first failure skips the rest and reports 102.
         If Not SubWriteMainCPU(TargetType, lRet) Then
             lRet = MSG_ERR_UPDATE
-        ElseIf ((TargetType = 1) Or _
-            (TargetType = 3) Or _
-            (TargetType = 2)) AndAlso Not SubWriteFPGA(lRet) Then
+        ElseIf ((TargetType = TARGET_DWT_B01) Or _
+            (TargetType = TARGET_DWT_P01) Or _
+            (TargetType = TARGET_DWR_S01D)) AndAlso Not SubWriteFPGA(lRet) Then
             lRet = MSG_ERR_UPDATE
         ElseIf Not SubWriteRmCPU(TargetType, lRet) Then
             lRet = MSG_ERR_UPDATE
@@ -157,17 +157,17 @@ Module modButton
             ControlVisibleButton(True, True)
             PutProgressBarMsg("")
             Select Case TargetType
-                Case 1
+                Case TARGET_DWT_B01
                     SubMsg(MSG_COMPLETE_DWT_B01, "")
-                Case 2
+                Case TARGET_DWR_S01D
                     SubMsg(MSG_COMPLETE_DWR_S01D, "")
-                Case 3
+                Case TARGET_DWT_P01
                     SubMsg(MSG_COMPLETE_DWT_P01, "")
-                Case 4
+                Case TARGET_DWM_01
                     SubMsg(MSG_COMPLETE_DWM_01, "")
-                Case 5
+                Case TARGET_DWT_B01_E
                     SubMsg(MSG_COMPLETE_DWT_B01_E, "")
-                Case 6
+                Case TARGET_DWT_P01_E
                     SubMsg(MSG_COMPLETE_DWT_P01_E, "")
             End Select
             ' On success this exit skips the error cleanup and shows messages 110 to 115 by target

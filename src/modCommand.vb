@@ -13,9 +13,9 @@ Module modCommand
 
 
     ''' <summary>
-    ''' Reads 32 bytes at a transmitter EEPROM address. Types 1 and 3 to 6 use command 0x09 and type
-    ''' 2 uses 0x1D. Any other type returns False without sending. pData must hold at least 32
-    ''' bytes.
+    ''' Reads 32 bytes at a transmitter EEPROM address. TARGET_DWR_S01D uses command 0x1D and the
+    ''' other targets 0x09. Any other type returns False without sending. pData must hold at least
+    ''' 32 bytes.
     ''' </summary>
     Public Function SubPageReadTXEepRom(ByVal type As Integer, ByVal readAdr As Integer, ByRef pData() As Byte) As Boolean
 
@@ -33,9 +33,9 @@ Module modCommand
         snd(3) = &H3
 
         Select Case type
-            Case 1, 3, 4, 5, 6
+            Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
                 snd(4) = &H9
-            Case 2
+            Case TARGET_DWR_S01D
                 snd(4) = &H1D
             Case Else
                 SubPageReadTXEepRom = False
@@ -191,9 +191,9 @@ ErrHandl:
         snd(2) = &H4
         snd(3) = &H3
         Select Case type
-            Case 1, 3, 4, 5, 6
+            Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
                 snd(4) = &H9
-            Case 2
+            Case TARGET_DWR_S01D
                 snd(4) = &H1D
             Case Else
                 SubSendReadEepromPage_Address = False
@@ -246,9 +246,9 @@ ErrHandl:
         snd(2) = &H4
         snd(3) = &H3
         Select Case type
-            Case 1, 3, 4, 5, 6
+            Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
                 snd(4) = &H9
-            Case 2
+            Case TARGET_DWR_S01D
                 snd(4) = &H1D
             Case Else
                 SubSendReadEepromPage_Destination = False
@@ -1088,8 +1088,9 @@ ErrHandl:
 
 #Region "WRITE Eeprom"
     ''' <summary>
-    ''' Pages go from the top index down to 0. For type 2, each page is written to Target 5 and then
-    ''' to Target 6 before the next page. pErrCode stays 23 if any write fails.
+    ''' Pages go from the top index down to 0. For TARGET_DWR_S01D, each page is written to
+    ''' CHANNEL_PLAN_RX1 and then to CHANNEL_PLAN_RX2 before the next page. pErrCode stays 23 if any
+    ''' write fails.
     ''' </summary>
     Private Function writeChannelPlan(ByVal tgt As Short, ByRef pErrCode As Short) As Boolean
 
@@ -1098,8 +1099,8 @@ ErrHandl:
         On Error GoTo ErrHandl
 
         Select Case tgt
-            Case 1, 3, 4, 5, 6
-                Target = 4
+            Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
+                Target = CHANNEL_PLAN
                 For page = UBound(Eeprom) To 0 Step -1
                     pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(page) = False Then
@@ -1107,16 +1108,16 @@ ErrHandl:
                     End If
                     SetProgressBarValue(((UBound(Eeprom) - page) / UBound(Eeprom)) * 100)
                 Next
-            Case 2
+            Case TARGET_DWR_S01D
                 For page = UBound(Eeprom) To 0 Step -1
                     '親機の書き込み
-                    Target = 5
+                    Target = CHANNEL_PLAN_RX1
                     pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(page) = False Then
                         Exit Function
                     End If
                     '子機の書き込み(1番)
-                    Target = 6
+                    Target = CHANNEL_PLAN_RX2
                     pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(page) = False Then
                         Exit Function
@@ -1146,11 +1147,11 @@ ErrHandl:
         snd(3) = &H3
 
         Select Case Target
-            Case 4
+            Case CHANNEL_PLAN
                 snd(4) = &HA
-            Case 5
+            Case CHANNEL_PLAN_RX1
                 snd(4) = &H1E
-            Case 6
+            Case CHANNEL_PLAN_RX2
                 snd(4) = &H20
         End Select
 
@@ -1182,10 +1183,10 @@ ErrHandl:
 #End Region
 
     ''' <summary>
-    ''' For type 2, each page is read from two units: Target 5 into pReadEep1 and Target 6 into
-    ''' pReadEep2. Types 1 and 3 to 6 read Target 4 into pReadEep1 only, and any other type returns
-    ''' False. The page routine has no handler of its own, so errors raised there land in this
-    ''' function's handler and give False.
+    ''' For TARGET_DWR_S01D, each page is read from two units: CHANNEL_PLAN_RX1 into pReadEep1 and
+    ''' CHANNEL_PLAN_RX2 into pReadEep2. The other targets read CHANNEL_PLAN into pReadEep1 only, and
+    ''' any other type returns False. The page routine has no handler of its own, so errors raised
+    ''' there land in this function's handler and give False.
     ''' </summary>
     Private Function readChannelPlan(ByVal tgt As Short, ByRef pErrCode As Short, ByRef pReadEep1() As stEepromData, ByRef pReadEep2() As stEepromData) As Boolean
 
@@ -1194,8 +1195,8 @@ ErrHandl:
         On Error GoTo ErrHandl
 
         Select Case tgt
-            Case 1, 3, 4, 5, 6
-                Target = 4
+            Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
+                Target = CHANNEL_PLAN
                 For page = 0 To UBound(Eeprom)
                     pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(page, pReadEep1) = False Then
@@ -1203,14 +1204,14 @@ ErrHandl:
                     End If
                     SetProgressBarValue((page / UBound(Eeprom)) * 100)
                 Next
-            Case 2
+            Case TARGET_DWR_S01D
                 For page = 0 To UBound(Eeprom)
-                    Target = 5
+                    Target = CHANNEL_PLAN_RX1
                     pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(page, pReadEep1) = False Then
                         Exit Function
                     End If
-                    Target = 6
+                    Target = CHANNEL_PLAN_RX2
                     pErrCode = MSG_ERR_CH_READ
                     '子機読み込み(1番)
                     If subSendReadPageDataForChannelPlan(page, pReadEep2) = False Then
@@ -1246,14 +1247,15 @@ ErrHandl:
         snd(2) = &H4
         snd(3) = &H3
 
-        ' Read commands are 0x09, 0x1D and 0x1F for Targets 4, 5 and 6; the matching write
-        ' commands are one higher. Any other Target leaves byte 4 at 0.
+        ' Read commands are 0x09, 0x1D and 0x1F for CHANNEL_PLAN, CHANNEL_PLAN_RX1 and
+        ' CHANNEL_PLAN_RX2; the matching write commands are one higher. Any other Target leaves
+        ' byte 4 at 0.
         Select Case Target
-            Case 4
+            Case CHANNEL_PLAN
                 snd(4) = &H9
-            Case 5
+            Case CHANNEL_PLAN_RX1
                 snd(4) = &H1D
-            Case 6
+            Case CHANNEL_PLAN_RX2
                 snd(4) = &H1F
         End Select
 
@@ -1280,9 +1282,9 @@ ErrHandl:
     End Function
 
     ''' <summary>
-    ''' Returns True only if every byte of pages 0 to UBound(Eeprom) matches. Type 2 also needs the
-    ''' second unit's read to match. A difference, an unknown type or any error gives False, which
-    ''' makes the caller write the plan.
+    ''' Returns True only if every byte of pages 0 to UBound(Eeprom) matches. TARGET_DWR_S01D also
+    ''' needs the second unit's read to match. A difference, an unknown type or any error gives
+    ''' False, which makes the caller write the plan.
     ''' </summary>
     Private Function compareBuffer(ByVal targetType As Short, ByVal readResource() As stEepromData, ByVal readEep1() As stEepromData, ByVal readEep2() As stEepromData) As Boolean
         Dim page As Integer
@@ -1295,7 +1297,7 @@ ErrHandl:
         '              EEPROM RESOURCE と 既存のEEPROMをCOMPARE
 
         Select Case targetType
-            Case 1, 5
+            Case TARGET_DWT_B01, TARGET_DWT_B01_E
                 For page = 0 To UBound(Eeprom)
                     For dataLoop = 0 To &H1F
                         If readResource(page).data(dataLoop) <> readEep1(page).data(dataLoop) Then
@@ -1303,7 +1305,7 @@ ErrHandl:
                         End If
                     Next
                 Next
-            Case 2
+            Case TARGET_DWR_S01D
                 For page = 0 To UBound(Eeprom)
                     For dataLoop = 0 To &H1F
                         If readResource(page).data(dataLoop) <> readEep1(page).data(dataLoop) Then
@@ -1316,7 +1318,7 @@ ErrHandl:
                         End If
                     Next
                 Next
-            Case 3, 6
+            Case TARGET_DWT_P01, TARGET_DWT_P01_E
                 For page = 0 To UBound(Eeprom)
                     For dataLoop = 0 To &H1F
                         If readResource(page).data(dataLoop) <> readEep1(page).data(dataLoop) Then
@@ -1324,7 +1326,7 @@ ErrHandl:
                         End If
                     Next
                 Next
-            Case 4
+            Case TARGET_DWM_01
                 For page = 0 To UBound(Eeprom)
                     For dataLoop = 0 To &H1F
                         If readResource(page).data(dataLoop) <> readEep1(page).data(dataLoop) Then

@@ -54,34 +54,34 @@ Module modMsg
                 msgStyle = MsgBoxStyle.Information Or MsgBoxStyle.OkOnly
 
             Case MSG_VERSION
-                ' The selector is the constant 4, so only the Case 4 text is ever used. The same
-                ' holds for every Select Case 4 below.
-                Select Case 4
-                    Case 1
+                ' The selector is the constant DEF_TARGET, so only the TARGET_DWM_01 text is ever
+                ' used. The same holds for every Select Case DEF_TARGET below.
+                Select Case DEF_TARGET
+                    Case TARGET_DWT_B01
                         msgBuff = "Version 1.21 Updater for DWT-B01 Version 1.XX unit." & vbCrLf & vbCrLf
                         msgBuff = msgBuff & "                               and" & vbCrLf & vbCrLf
                         msgBuff = msgBuff & "Version 2.11 Updater for DWT-B01 Version 2.XX unit."
-                    Case 2
+                    Case TARGET_DWR_S01D
                         msgBuff = "DWR-S01D Version 1.10 Updater"
-                    Case 3
+                    Case TARGET_DWT_P01
                         msgBuff = "Version 1.21 Updater for DWT-P01 Version 1.XX unit." & vbCrLf & vbCrLf
                         msgBuff = msgBuff & "                               and" & vbCrLf & vbCrLf
                         msgBuff = msgBuff & "Version 2.11 Updater for DWT-P01 Version 2.XX unit."
-                    Case 4
+                    Case TARGET_DWM_01
                         msgBuff = "DWM-01 Version 1.21 Updater"
                 End Select
                 msgStyle = MsgBoxStyle.OkOnly
 
             Case MSG_ERR_CONNECT
                 msgBuff = "Please identify connection between "
-                Select Case 4
-                    Case 1
+                Select Case DEF_TARGET
+                    Case TARGET_DWT_B01
                         msgBuff = msgBuff & "DWT-B01"
-                    Case 2
+                    Case TARGET_DWR_S01D
                         msgBuff = msgBuff & "DWR-S01D"
-                    Case 3
+                    Case TARGET_DWT_P01
                         msgBuff = msgBuff & "DWT-P01"
-                    Case 4
+                    Case TARGET_DWM_01
                         msgBuff = msgBuff & "DWM-01"
                 End Select
                 ' vbCrLf splits the message into two lines: check the cable or install the driver.
@@ -95,28 +95,28 @@ Module modMsg
 
             Case MSG_ERR_UPDATE
                 msgBuff = "An error occurred during update. After rebooting "
-                Select Case 4
-                    Case 1
+                Select Case DEF_TARGET
+                    Case TARGET_DWT_B01
                         msgBuff = msgBuff & "DWT-B01"
-                    Case 2
+                    Case TARGET_DWR_S01D
                         msgBuff = msgBuff & "DWR-S01D"
-                    Case 3
+                    Case TARGET_DWT_P01
                         msgBuff = msgBuff & "DWT-P01"
-                    Case 4
+                    Case TARGET_DWM_01
                         msgBuff = msgBuff & "DWM-01"
                 End Select
                 msgBuff = msgBuff & ", please update it again."
                 msgStyle = MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly
 
             Case MSG_VERSION_DETAIL
-                Select Case 4
-                    Case 1
+                Select Case DEF_TARGET
+                    Case TARGET_DWT_B01
                         msgBuff = "DWT-B01 Version 1.21/2.11 Updater" & vbCrLf & vbCrLf
-                    Case 2
+                    Case TARGET_DWR_S01D
                         msgBuff = "DWR-S01D Version 1.10 Updater" & vbCrLf & vbCrLf
-                    Case 3
+                    Case TARGET_DWT_P01
                         msgBuff = "DWT-P01 Version 1.21/2.11 Updater" & vbCrLf & vbCrLf
-                    Case 4
+                    Case TARGET_DWM_01
                         msgBuff = "DWM-01 Version 1.21 Updater" & vbCrLf & vbCrLf
                 End Select
 

@@ -6,7 +6,7 @@ Imports Microsoft.Win32
 Module modRegistry
 	''' <summary>
 	''' Fills pStrKey with the instance subkey names under the USB hardware key chosen by tmpTgt. A
-	''' tmpTgt outside 1 to 6 returns False and leaves pStrKey untouched.
+	''' tmpTgt that is no TARGET_ value returns False and leaves pStrKey untouched.
 	''' </summary>
 	Public Function GetRegistrySubKey(ByVal tmpTgt As Short, ByVal path As String, ByRef pStrKey() As String) As Boolean
 		Dim subKey As String
@@ -20,27 +20,27 @@ Module modRegistry
 		subKey = path
 		
 		Select Case tmpTgt
-			Case 1
+			Case TARGET_DWT_B01
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_0363\"
 				
-			Case 2
+			Case TARGET_DWR_S01D
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_0364\"
 				
-			Case 3
+			Case TARGET_DWT_P01
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_03d2\"
 				
-			Case 4
+			Case TARGET_DWM_01
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_03f5\"
 				
-			Case 5
+			Case TARGET_DWT_B01_E
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_04c5\"
 
-			Case 6
+			Case TARGET_DWT_P01_E
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_04ec\"
 
@@ -96,27 +96,27 @@ Err_Func:
 		subKey = path
 		
 		Select Case tmpTgt
-			Case 1
+			Case TARGET_DWT_B01
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_0363\"
 				
-			Case 2
+			Case TARGET_DWR_S01D
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_0364\"
 				
-			Case 3
+			Case TARGET_DWT_P01
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_03d2\"
 				
-			Case 4
+			Case TARGET_DWM_01
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_03f5\"
 				
-			Case 5
+			Case TARGET_DWT_B01_E
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_04c5\"
 
-			Case 6
+			Case TARGET_DWT_P01_E
 				ret = True
 				subKey = subKey & "\Vid_054c&Pid_04ec\"
 
@@ -174,17 +174,17 @@ Err_Func:
 		
 		Select Case tmpTgt
 			
-			' Selectors 1, 3, 5 and 6 share the transmitter description, 2 uses the receiver one
-			' and 4 the microphone one.
-			Case 1, 3, 5, 6
+			' The transmitters share one description; the receiver and the microphone have
+			' their own.
+			Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
 				liValue = True
 				strPresetDeviceDescriptor = "Sony Digital Wireless Transmitter"
 				
-			Case 2
+			Case TARGET_DWR_S01D
 				liValue = True
 				strPresetDeviceDescriptor = "Sony Digital Wireless Receiver"
 				
-			Case 4
+			Case TARGET_DWM_01
 				liValue = True
 				strPresetDeviceDescriptor = "Sony Digital Wireless Microphone"
 				

@@ -12,22 +12,20 @@ Module modSystem
 	
 	Public Sub InitDefaultTarget()
 		
-		Dim iTarget As Short
-		
-		' iTarget is fixed, so TmpTarget is always 4 and the other branches never run.
-		iTarget = 4
-		Select Case iTarget
-			Case 1
-				modDefine.TmpTarget = 5
+		' DEF_TARGET is fixed, so TmpTarget is always TARGET_DWM_01 and the other branches never
+		' run.
+		Select Case DEF_TARGET
+			Case TARGET_DWT_B01
+				modDefine.TmpTarget = TARGET_DWT_B01_E
 				
-			Case 2
-				modDefine.TmpTarget = 2
+			Case TARGET_DWR_S01D
+				modDefine.TmpTarget = TARGET_DWR_S01D
 				
-			Case 3
-				modDefine.TmpTarget = 6
+			Case TARGET_DWT_P01
+				modDefine.TmpTarget = TARGET_DWT_P01_E
 				
-			Case 4
-				modDefine.TmpTarget = 4
+			Case TARGET_DWM_01
+				modDefine.TmpTarget = TARGET_DWM_01
 				
 		End Select
 	End Sub
