@@ -51,7 +51,7 @@ Module modButton
 		ControlVisibleProgressBar(True)
 		
 		'(4)Detect a serial port to connect to MAIN CPU.
-		ControlBarStyleProgressBar(3)
+		ControlBarStyleProgressBar(STYLE_MARQUEE)
 		PutProgressBarMsg("Now connecting...")
 		'for MP-01X RS232 -> USB
 		If (TmpTarget = TARGET_DWT_B01_E) Or (TmpTarget = TARGET_DWT_P01_E) Then
@@ -84,7 +84,7 @@ Module modButton
 			lRet = MSG_ERR_CONNECT
 			GoTo EndOfProcess
 		End If
-		ControlBarStyleProgressBar(1)
+		ControlBarStyleProgressBar(STYLE_BLOCKS)
 		
 		'(5)Read packet of particular address with Fast Boot Command.
 		If GetDestination(strAvailableComPort, intDestination) Then

@@ -303,24 +303,24 @@ ErrHandl:
         '波形データファイル読込み
         '**********************************************
         Select Case strText
-            Case "CE3338"
-                fileCategory = 10
-            Case "CE4248"
-                fileCategory = 11
-            Case "CE5157"
-                fileCategory = 12
-            Case "CE6267"
-                fileCategory = 13
-            Case "U1424"
-                fileCategory = 14
-            Case "U3040"
-                fileCategory = 15
-            Case "U4250"
-                fileCategory = 16
-            Case "JB"
-                fileCategory = 17
-            Case "J1234B"
-                fileCategory = 18
+            Case STR_CE3338
+                fileCategory = TYPE_CH_PLAN_CE3338
+            Case STR_CE4248
+                fileCategory = TYPE_CH_PLAN_CE4248
+            Case STR_CE5157
+                fileCategory = TYPE_CH_PLAN_CE5157
+            Case STR_CE6267
+                fileCategory = TYPE_CH_PLAN_CE6267
+            Case STR_U1424
+                fileCategory = TYPE_CH_PLAN_U1424
+            Case STR_U3040
+                fileCategory = TYPE_CH_PLAN_U3040
+            Case STR_U4250
+                fileCategory = TYPE_CH_PLAN_U4250
+            Case STR_JB
+                fileCategory = TYPE_CH_PLAN_JB
+            Case STR_J1234B
+                fileCategory = TYPE_CH_PLAN_J1234B
             Case Else
                 Exit Function
         End Select
@@ -334,7 +334,7 @@ ErrHandl:
         'COMPORT OPEN
         '**********************************************
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If PortOpen("38400,N,8,1", 1) = False Then
+        If PortOpen(ParityNONE, 1) = False Then
             Exit Function
         End If
 
@@ -405,7 +405,7 @@ ErrHandl:
         'COMPORT OPEN
         '**********************************************
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If PortOpen("38400,N,8,1", 1) = False Then
+        If PortOpen(ParityNONE, 1) = False Then
             Exit Function
         End If
 
@@ -468,7 +468,7 @@ ErrHandl:
         '**********************************************
         '波形データファイル読込み
         '**********************************************
-        If Read_Resource_CPU(tgt, 1) = False Then
+        If Read_Resource_CPU(tgt, TYPE_RM_CPU) = False Then
             Exit Function
         End If
 
@@ -476,7 +476,7 @@ ErrHandl:
         'COMPORT OPEN
         '**********************************************
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If PortOpen("38400,N,8,1", 1) = False Then
+        If PortOpen(ParityNONE, 1) = False Then
             Exit Function
         End If
 
@@ -539,7 +539,7 @@ ErrHandl:
         '**********************************************
         '波形データファイル読込み
         '**********************************************
-        If Read_Resource_CPU(tgt, 0) = False Then
+        If Read_Resource_CPU(tgt, TYPE_MAIN_CPU) = False Then
             Exit Function
         End If
 
@@ -547,16 +547,16 @@ ErrHandl:
         'COMPORT OPEN
         '**********************************************
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If PortOpen("38400,N,8,1", 1) = False Then
+        If PortOpen(ParityNONE, 1) = False Then
             Exit Function
         End If
 
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Entring to boot loader mode ...")
         pErrCode = MSG_ERR_CPU_BOOT1
-        ' Mode 8 sends command 0x0C. The port is then closed and reopened by waitComPort, which
-        ' waits about 5 seconds first. A failure to reopen reports code 20.
-        If subSendEnterBootLoaderForMainCpu(8) = False Then
+        ' ENTER_BOOT_LOADER sends command 0x0C. The port is then closed and reopened by
+        ' waitComPort, which waits about 5 seconds first. A failure to reopen reports code 20.
+        If subSendEnterBootLoaderForMainCpu(ENTER_BOOT_LOADER) = False Then
             Exit Function
         End If
         Call PortClose()
@@ -639,9 +639,9 @@ err:
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
         pErrCode = MSG_ERR_CPU_BOOT2
-        ' Mode 9 sends command 0x0B. The port is then closed, reopened after the same wait, and
-        ' closed again before True is returned.
-        If subSendEnterBootLoaderForMainCpu(9) = False Then
+        ' ENTER_APPLY sends command 0x0B. The port is then closed, reopened after the same wait,
+        ' and closed again before True is returned.
+        If subSendEnterBootLoaderForMainCpu(ENTER_APPLY) = False Then
             Exit Function
         End If
         Call PortClose()
@@ -662,21 +662,22 @@ ErrHandl:
     End Function
 
     ''' <summary>
-    ''' Restart only: mode 8, a port reopen, then mode 9. Nothing is erased or written.
+    ''' Restart only: ENTER_BOOT_LOADER, a port reopen, then ENTER_APPLY. Nothing is erased or
+    ''' written.
     ''' </summary>
     Public Function SubResetMainCPU(ByRef pErrCode As Short) As Boolean
 
         On Error GoTo ErrHandl
 
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If PortOpen("38400,N,8,1", 1) = False Then
+        If PortOpen(ParityNONE, 1) = False Then
             Exit Function
         End If
 
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
         pErrCode = MSG_ERR_CPU_BOOT1
-        If subSendEnterBootLoaderForMainCpu(8) = False Then
+        If subSendEnterBootLoaderForMainCpu(ENTER_BOOT_LOADER) = False Then
             Exit Function
         End If
         Call PortClose()
@@ -687,7 +688,7 @@ ErrHandl:
         End If
 
         pErrCode = MSG_ERR_CPU_BOOT2
-        If subSendEnterBootLoaderForMainCpu(9) = False Then
+        If subSendEnterBootLoaderForMainCpu(ENTER_APPLY) = False Then
             Exit Function
         End If
 
@@ -1557,8 +1558,8 @@ ErrHandl:
     End Function
 
     ''' <summary>
-    ''' Mode 8 sends 0x0C and mode 9 sends 0x0B. Any other mode leaves byte 4 at 0, and the frame is
-    ''' still sent.
+    ''' ENTER_BOOT_LOADER sends 0x0C and ENTER_APPLY 0x0B. Any other mode leaves byte 4 at 0,
+    ''' and the frame is still sent.
     ''' </summary>
     Private Function subSendEnterBootLoaderForMainCpu(ByRef Mode As Short) As Boolean
 
@@ -1572,9 +1573,9 @@ ErrHandl:
         snd(3) = &H5
 
         Select Case Mode
-            Case 8
+            Case ENTER_BOOT_LOADER
                 snd(4) = &HC
-            Case 9
+            Case ENTER_APPLY
                 snd(4) = &HB
         End Select
 
@@ -1645,7 +1646,7 @@ ErrHandl:
                 Application.DoEvents()
             Loop
 
-            If PortOpen("38400,N,8,1", 1) = True Then
+            If PortOpen(ParityNONE, 1) = True Then
                 Exit For
             Else
                 ' Only the tenth failed open is an error; earlier failures wait and try again.

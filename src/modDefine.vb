@@ -175,7 +175,7 @@ Module modDefine
 
 
     Public Const STYLE_BLOCKS = 1
-    Public Const STYLE_CONTINUOUTS = 2
+    Public Const STYLE_CONTINUOUS = 2
     Public Const STYLE_MARQUEE = 3
 
     ''' <summary>

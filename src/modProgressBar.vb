@@ -11,16 +11,16 @@ Module modProgressBar
 	End Sub
 	
 	''' <summary>
-	''' Style 1 is Blocks, 2 is Continuous and 3 is Marquee. Any other value leaves the style
-	''' unchanged.
+	''' STYLE_BLOCKS, STYLE_CONTINUOUS and STYLE_MARQUEE pick the bar's style. Any other value
+	''' leaves the style unchanged.
 	''' </summary>
 	Public Sub ControlBarStyleProgressBar(ByVal style As Integer)
 		Select Case style
-			Case 1
+			Case STYLE_BLOCKS
 				FrmMain.PrgBarUpdate.Style = System.Windows.Forms.ProgressBarStyle.Blocks
-			Case 2
+			Case STYLE_CONTINUOUS
 				FrmMain.PrgBarUpdate.Style = System.Windows.Forms.ProgressBarStyle.Continuous
-			Case 3
+			Case STYLE_MARQUEE
 				FrmMain.PrgBarUpdate.Style = System.Windows.Forms.ProgressBarStyle.Marquee
 		End Select
 	End Sub

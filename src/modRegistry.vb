@@ -22,27 +22,27 @@ Module modRegistry
 		Select Case tmpTgt
 			Case TARGET_DWT_B01
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_0363\"
+				subKey = subKey & PATH_DWT_B01
 				
 			Case TARGET_DWR_S01D
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_0364\"
+				subKey = subKey & PATH_DWR_S01D
 				
 			Case TARGET_DWT_P01
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_03d2\"
+				subKey = subKey & PATH_DWT_P01
 				
 			Case TARGET_DWM_01
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_03f5\"
+				subKey = subKey & PATH_DWM_01
 				
 			Case TARGET_DWT_B01_E
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_04c5\"
+				subKey = subKey & PATH_DWT_B01_E
 
 			Case TARGET_DWT_P01_E
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_04ec\"
+				subKey = subKey & PATH_DWT_P01_E
 
 			Case Else
 				ret = False
@@ -98,27 +98,27 @@ Err_Func:
 		Select Case tmpTgt
 			Case TARGET_DWT_B01
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_0363\"
+				subKey = subKey & PATH_DWT_B01
 				
 			Case TARGET_DWR_S01D
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_0364\"
+				subKey = subKey & PATH_DWR_S01D
 				
 			Case TARGET_DWT_P01
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_03d2\"
+				subKey = subKey & PATH_DWT_P01
 				
 			Case TARGET_DWM_01
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_03f5\"
+				subKey = subKey & PATH_DWM_01
 				
 			Case TARGET_DWT_B01_E
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_04c5\"
+				subKey = subKey & PATH_DWT_B01_E
 
 			Case TARGET_DWT_P01_E
 				ret = True
-				subKey = subKey & "\Vid_054c&Pid_04ec\"
+				subKey = subKey & PATH_DWT_P01_E
 
 			Case Else
 				ret = False
@@ -132,15 +132,15 @@ Err_Func:
 
             ' A missing DeviceDesc gives Nothing. Contains then throws inside
             ' is_OK_DeviceDescriptor, which reports False.
-            keyDeviceDescriptor = CType(ipRegistry.GetValue("DeviceDesc"), String)
+            keyDeviceDescriptor = CType(ipRegistry.GetValue(STR_DEVICE_DESC), String)
             ipRegistry.Close()
 
             If is_OK_DeviceDescriptor(tmpTgt, keyDeviceDescriptor) = True Then
-                tmpSubKey = tmpSubKey & "\Device Parameters"
+                tmpSubKey = tmpSubKey & PATH_DEVICE_PARAM
                 ipRegistry = Registry.LocalMachine.OpenSubKey(tmpSubKey)
                 ' Any missing key or value here aborts the whole call with False, even if earlier
                 ' entries matched.
-                keyPortName = CType(ipRegistry.GetValue("PortName"), String)
+                keyPortName = CType(ipRegistry.GetValue(STR_PORTNAME), String)
                 ipRegistry.Close()
 
                 pStrVal(i) = keyPortName
@@ -178,15 +178,15 @@ Err_Func:
 			' their own.
 			Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
 				liValue = True
-				strPresetDeviceDescriptor = "Sony Digital Wireless Transmitter"
+				strPresetDeviceDescriptor = STR_DEVICE_DESCRIPTOR_TX
 				
 			Case TARGET_DWR_S01D
 				liValue = True
-				strPresetDeviceDescriptor = "Sony Digital Wireless Receiver"
+				strPresetDeviceDescriptor = STR_DEVICE_DESCRIPTOR_RX
 				
 			Case TARGET_DWM_01
 				liValue = True
-				strPresetDeviceDescriptor = "Sony Digital Wireless Microphone"
+				strPresetDeviceDescriptor = STR_DEVICE_DESCRIPTOR_MIC
 				
 			Case Else
 				liValue = False

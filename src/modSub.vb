@@ -21,12 +21,12 @@ Module modSub
 
         On Error GoTo PortDetectJob_Err
 
-        ret = modRegistry.GetRegistrySubKey(tmpTgt, "SYSTEM\CurrentControlSet\Enum\USB", keyComPort)
+        ret = modRegistry.GetRegistrySubKey(tmpTgt, PATH_REG, keyComPort)
         If ret = False Then
             GoTo PortDetectJob_Quit
         End If
 
-        ret = modRegistry.GetRegistryValue(tmpTgt, "SYSTEM\CurrentControlSet\Enum\USB", keyComPort, keyUSB)
+        ret = modRegistry.GetRegistryValue(tmpTgt, PATH_REG, keyComPort, keyUSB)
         If ret = False Then
             GoTo PortDetectJob_Quit
         End If
@@ -59,7 +59,7 @@ PortDetectJob_Quit:
 			GoTo Err_Func
 		End If
 		
-		ret = modCommand.SubSendReadEepromPage_Address(modDefine.TargetType, 512, pReadAdr)
+		ret = modCommand.SubSendReadEepromPage_Address(modDefine.TargetType, EEP_CH_PLAN_ADR, pReadAdr)
 		
 		If ret = False Then
 			GoTo Err_Func
@@ -100,32 +100,32 @@ Err_Func:
 		
 		If ret Then
 			Select Case readVal(0)
-				Case 41
-					pStrDestination = "CE3338"
+				Case CH_PLAN_CE33
+					pStrDestination = STR_CE3338
 					
-				Case 37
-					pStrDestination = "CE4248"
+				Case CH_PLAN_CE42
+					pStrDestination = STR_CE4248
 					
-				Case 45
-					pStrDestination = "CE5157"
+				Case CH_PLAN_CE51
+					pStrDestination = STR_CE5157
 					
-				Case 33
-					pStrDestination = "CE6267"
+				Case CH_PLAN_CE62
+					pStrDestination = STR_CE6267
 					
-				Case 25
-					pStrDestination = "U1424"
+				Case CH_PLAN_U1416
+					pStrDestination = STR_U1424
 					
-				Case 17
-					pStrDestination = "U3040"
+				Case CH_PLAN_U3032
+					pStrDestination = STR_U3040
 					
-				Case 20
-					pStrDestination = "U4250"
+				Case CH_PLAN_U4244
+					pStrDestination = STR_U4250
 					
-				Case 3
-					pStrDestination = "JB"
+				Case CH_PLAN_JB
+					pStrDestination = STR_JB
 					
-                Case 65
-                    pStrDestination = "J1234B"
+                Case CH_PLAN_J1
+                    pStrDestination = STR_J1234B
 
 				Case Else
 					ret = False
@@ -183,7 +183,7 @@ Err_Func:
 		destiEeprom = &HFFS
 		
 		On Error GoTo Err_Func
-        If modSerialPort.PortOpen("38400,N,8,1", 1) = False Then
+        If modSerialPort.PortOpen(ParityNONE, 1) = False Then
             GoTo Err_Func
         End If
 
