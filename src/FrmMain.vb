@@ -69,7 +69,7 @@ Public Class FrmMain
     Private Sub TimTimeout_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimTimeout.Tick
         ' Stopping here makes each Start give one 500 ms timeout.
         TimTimeout.Stop()
-        ComStatus = 5
+        ComStatus = Sts_TimeOut
     End Sub
 #End Region
 

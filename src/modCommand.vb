@@ -34,9 +34,9 @@ Module modCommand
 
         Select Case type
             Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
-                snd(4) = &H9
+                snd(4) = CMD_TX_READ_EEPROM_PAGE
             Case TARGET_DWR_S01D
-                snd(4) = &H1D
+                snd(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 SubPageReadTXEepRom = False
                 Exit Function
@@ -58,7 +58,7 @@ Module modCommand
         ReadRequestByteCount = -1
 
         ' On a failed exchange the port is closed here, so any later command needs PortOpen again.
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             SubPageReadTXEepRom = False
             Exit Function
@@ -91,7 +91,7 @@ ErrHandl:
         snd(1) = 0
         snd(2) = &H4
         snd(3) = &H3
-        snd(4) = &H7
+        snd(4) = CMD_READ_MAIN_EEPROM_PAGE
         ' Unlike the transmitter read, this address goes low byte first: 0x1234 goes as 0x34,
         ' 0x12.
         cnvWork(0) = CByte(readAdr \ 256)
@@ -108,7 +108,7 @@ ErrHandl:
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
 
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             SubPageReadMainEepRom = False
             Exit Function
@@ -142,7 +142,7 @@ ErrHandl:
         snd(1) = 0
         snd(2) = &HC
         snd(3) = &H3
-        snd(4) = &H8
+        snd(4) = CMD_WRITE_MAIN_EEPROM_PAGE
         cnvWork(0) = CByte(writeAdr \ 256)
         cnvWork(1) = CByte(writeAdr Mod 256)
         snd(5) = cnvWork(1)
@@ -159,7 +159,7 @@ ErrHandl:
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
 
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             SubPageWriteMainEepRom = False
             Exit Function
@@ -192,9 +192,9 @@ ErrHandl:
         snd(3) = &H3
         Select Case type
             Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
-                snd(4) = &H9
+                snd(4) = CMD_TX_READ_EEPROM_PAGE
             Case TARGET_DWR_S01D
-                snd(4) = &H1D
+                snd(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 SubSendReadEepromPage_Address = False
                 Exit Function
@@ -210,7 +210,7 @@ ErrHandl:
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
 
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             SubSendReadEepromPage_Address = False
             Exit Function
@@ -247,9 +247,9 @@ ErrHandl:
         snd(3) = &H3
         Select Case type
             Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWM_01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
-                snd(4) = &H9
+                snd(4) = CMD_TX_READ_EEPROM_PAGE
             Case TARGET_DWR_S01D
-                snd(4) = &H1D
+                snd(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 SubSendReadEepromPage_Destination = False
                 Exit Function
@@ -265,7 +265,7 @@ ErrHandl:
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
 
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             SubSendReadEepromPage_Destination = False
             Exit Function
@@ -704,19 +704,19 @@ ErrHandl:
 #Region ""
 
     ''' <summary>
-    ''' Sends one frame and waits for the reply. Returns 0 on ACK and 1 otherwise.
+    ''' Sends one frame and waits for the reply. Returns RCV_ACK on ACK and RCV_FAIL otherwise.
     ''' </summary>
     Private Function fncSendBinary(ByRef bin() As Byte) As Short
 
         Dim errRetry As Short
 
-        fncSendBinary = 1
+        fncSendBinary = RCV_FAIL
 
         On Error GoTo ErrHandl
 
-        ' Up to 10 attempts. A NAK (status 4) or status 5 uses one attempt, and an ACK returns at
-        ' once. After 10 failures the value set above, 1, is returned.
-        Do While errRetry < 10
+        ' Up to 10 attempts. A NAK (Sts_NAK) or a timeout (Sts_TimeOut) uses one attempt, and an
+        ' ACK returns at once. After 10 failures the value set above, RCV_FAIL, is returned.
+        Do While errRetry < MAX_SEND_RETRY
             '送信タイムアウトタイマ用意
             Application.DoEvents()
             '送信バッファ空にする
@@ -729,7 +729,7 @@ ErrHandl:
             '読み込みバイト数に 1000 セット
             ReadRequestByteCount = 1000
             '返信待ちをセット
-            ComStatus = 1
+            ComStatus = Sts_Wait
             '応答待ちタイマ用意
             FrmMain.TimTimeout.Start()
             '応答待ちループ
@@ -750,31 +750,31 @@ ErrHandl:
 
                         Select Case RxBuffer(3)
                             Case &H41 ' 3バイト目はA(acknowledge)かN(not acknowledge)が返ってくる
-                                ComStatus = 3
+                                ComStatus = Sts_ACK
                                 ' Only the index is reset here. RxBuffer keeps the reply, so
                                 ' callers can copy the payload from RxBuffer(4) onward after this
                                 ' function returns.
                                 RxReceivedIndex = 0 '受信スタンバイポインタリセット
                             Case &H4E
-                                ComStatus = 4
+                                ComStatus = Sts_NAK
                                 RxReceivedIndex = 0 '受信スタンバイポインタリセット
                         End Select
                     End If
                 End If
-            Loop Until ComStatus <> 1
+            Loop Until ComStatus <> Sts_Wait
             Select Case ComStatus
-                Case 3
-                    fncSendBinary = 0
+                Case Sts_ACK
+                    fncSendBinary = RCV_ACK
                     FrmMain.TimTimeout.Stop()
                     RxReceivedIndex = 0 '受信スタンバイポインタリセット
                     ReadRequestByteCount = -1
                     Exit Do
-                Case 4
+                Case Sts_NAK
                     errRetry = errRetry + 1
                     FrmMain.TimTimeout.Stop()
                     RxReceivedIndex = 0 '受信スタンバイポインタリセット
                     ReadRequestByteCount = -1
-                Case 5
+                Case Sts_TimeOut
                     errRetry = errRetry + 1
                     RxReceivedIndex = 0 '受信スタンバイポインタリセット
             End Select
@@ -784,7 +784,7 @@ ErrHandl:
 
 ErrHandl:
 
-        fncSendBinary = 1 'UPDATE ERROR
+        fncSendBinary = RCV_FAIL 'UPDATE ERROR
     End Function
 
     ''' <summary>
@@ -808,7 +808,7 @@ ErrHandl:
         '読み込みバイト数に 1000 セット
         ReadRequestByteCount = 1000
         '返信待ちをセット
-        ComStatus = 1
+        ComStatus = Sts_Wait
         '応答待ちタイマ用意
         FrmMain.TimTimeout.Start()
         '応答待ちループ
@@ -821,27 +821,27 @@ ErrHandl:
                     '受け取るべき全てのバイト数を受け取ったとみなす
                     Select Case RxBuffer(3)
                         Case &H41 ' 3バイト目はA(acknowledge)かN(not acknowledge)が返ってくる
-                            ComStatus = 3
+                            ComStatus = Sts_ACK
                             RxReceivedIndex = 0 '受信スタンバイポインタリセット
                         Case &H4E
-                            ComStatus = 4
+                            ComStatus = Sts_NAK
                             RxReceivedIndex = 0 '受信スタンバイポインタリセット
                     End Select
                 End If
             End If
-        Loop Until ComStatus <> 1
+        Loop Until ComStatus <> Sts_Wait
         Select Case ComStatus
-            Case 3
+            Case Sts_ACK
                 sts = E_RCV.ACK
                 FrmMain.TimTimeout.Stop()
                 RxReceivedIndex = 0 '受信スタンバイポインタリセット
                 ReadRequestByteCount = -1
-            Case 4
+            Case Sts_NAK
                 sts = E_RCV.NAK
                 FrmMain.TimTimeout.Stop()
                 RxReceivedIndex = 0 '受信スタンバイポインタリセット
                 ReadRequestByteCount = -1
-            Case 5
+            Case Sts_TimeOut
                 sts = E_RCV.TIMEOUT
                 RxReceivedIndex = 0 '受信スタンバイポインタリセット
             Case Else
@@ -878,7 +878,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendSectorErase = False
             Exit Function
@@ -926,7 +926,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendPageData = False
             Exit Function
@@ -958,7 +958,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendReadFlashType = False
             Exit Function
@@ -990,7 +990,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendReadFlashTypeForRM = False
             Exit Function
@@ -1034,7 +1034,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendPageDataForRM = False
             Exit Function
@@ -1067,7 +1067,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendBulkEraseForRM = False
             Exit Function
@@ -1171,7 +1171,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendWritePageDataForChannelPlan = False
             Exit Function
@@ -1241,7 +1241,7 @@ ErrHandl:
         Dim accessAddr As Integer
 
         '書き込みコマンドの時と違って、ページ番号の128を下のパラメータで補う
-        accessAddr = &H200 + index * (&H20)
+        accessAddr = EEP_CH_PLAN_ADR + index * MAX_TX_EEPROM_PAGE
 
         snd(0) = &H2
         snd(1) = &H0
@@ -1253,9 +1253,9 @@ ErrHandl:
         ' byte 4 at 0.
         Select Case Target
             Case CHANNEL_PLAN
-                snd(4) = &H9
+                snd(4) = CMD_TX_READ_EEPROM_PAGE
             Case CHANNEL_PLAN_RX1
-                snd(4) = &H1D
+                snd(4) = CMD_RX1_READ_EEPROM_PAGE
             Case CHANNEL_PLAN_RX2
                 snd(4) = &H1F
         End Select
@@ -1268,7 +1268,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendReadPageDataForChannelPlan = False
             Exit Function
@@ -1382,7 +1382,7 @@ err:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendPageDataForMainCpu = False
             Exit Function
@@ -1424,7 +1424,7 @@ ErrHandl:
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
 
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subReadPageDataForMainCpu = False
             Exit Function
@@ -1479,7 +1479,7 @@ ErrHandl:
 
         ' NG and TIMEOUT are retried, up to 10 attempts. ACK and NAK end the loop at once; a NAK
         ' is a definite answer that the caller checks by reading the page back.
-        Do While retry < 10
+        Do While retry < MAX_SEND_RETRY
             '戻り値によって後処理が異なる
             sts = fncSendBinary_erasePage(snd)
             Select Case sts
@@ -1541,7 +1541,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subReadPageDataForMainCpu_ErasePage = False
             Exit Function
@@ -1584,7 +1584,7 @@ ErrHandl:
         RxReceivedIndex = 0
         '受信スタンバイバイトカウントリセット
         ReadRequestByteCount = -1
-        If fncSendBinary(snd) = 1 Then
+        If fncSendBinary(snd) = RCV_FAIL Then
             Call PortClose()
             subSendEnterBootLoaderForMainCpu = False
             Exit Function
