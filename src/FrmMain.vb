@@ -4,7 +4,7 @@ Public Class FrmMain
     Dim keyState As Integer = 0
 #End Region
 
-#Region "Press Ctrl key 3 times and then double click on the Progress Label"
+#Region "Hold the Ctrl key down and double click on the Progress Label"
     Private Sub FrmMain_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
 
         ' keyState is 1 only while Ctrl is held down. KeyPreview lets the form see keys before its
@@ -75,9 +75,6 @@ Public Class FrmMain
 
 #Region "Receive Data Event"
     Private Sub SerialPort1_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles SerialPort1.DataReceived
-        Dim ReadLengthArr(3) As Integer
-        Dim buffer(100) As Byte
-
         ' This runs on a serial-port worker thread, not the UI thread. Every waiting byte is read
         ' even when RxBuffer is full, so extra bytes are dropped rather than left in the port.
         Do While (SerialPort1.BytesToRead <> 0)

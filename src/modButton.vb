@@ -26,7 +26,6 @@ Module modButton
 	
 	Public Sub Btn_Write_Job()
 		Dim lRet As Short
-		Dim strOwnerization As String
 		Dim strAvailableComPort As String
         Dim strDestination As String
 		Dim intDestination() As Integer
@@ -34,7 +33,6 @@ Module modButton
 		Dim j As Integer
 		
 		lRet = 0
-		strOwnerization = ""
 		strAvailableComPort = ""
 		strDestination = ""
 		ReDim intDestination(0)

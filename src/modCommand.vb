@@ -287,7 +287,7 @@ ErrHandl:
     ''' unknown plan name, 38 resource load, 20 port, 22 read, 23 write. The plan is written only if
     ''' the file and device contents differ.
     ''' </summary>
-    Public Function SubWriteChannelPlan(ByVal tgt As Short, ByRef pErrCode As Short, ByVal strText As String) As Boolean
+    Public Function SubWriteChannelPlan(ByVal tgt As Short, ByRef pErrCode As Short, ByVal strDestination As String) As Boolean
 
         Dim i As Integer
 
@@ -302,7 +302,7 @@ ErrHandl:
         '**********************************************
         '波形データファイル読込み
         '**********************************************
-        Select Case strText
+        Select Case strDestination
             Case STR_CE3338
                 fileCategory = TYPE_CH_PLAN_CE3338
             Case STR_CE4248
@@ -1441,11 +1441,11 @@ ErrHandl:
     End Function
 
     ''' <summary>
-    ''' Erases one 256-byte page of the main CPU flash. pageTopAdr is a page number. The address
-    ''' sent is pageTopAdr × 256 as three bytes, high byte first. Example: page 0x1DF gives
+    ''' Erases one 256-byte page of the main CPU flash, given by its number. The address
+    ''' sent is page × 256 as three bytes, high byte first. Example: page 0x1DF gives
     ''' 0x01DF00, sent as 0x01, 0xDF, 0x00.
     ''' </summary>
-    Private Function subErasePageDataForMainCpu(ByVal pageTopAdr As Integer) As E_RCV
+    Private Function subErasePageDataForMainCpu(ByVal page As Integer) As E_RCV
 
         Dim i As Integer
         Dim snd(7) As Byte
@@ -1463,7 +1463,7 @@ ErrHandl:
         snd(3) = &H5 '0x05:FLASHROM 書き込み先メイン CPU
         snd(4) = &H1
 
-        stTextArr = Left("000000", Len("000000") - Len(Hex(pageTopAdr * 256))) + Hex(pageTopAdr * 256)
+        stTextArr = Left("000000", Len("000000") - Len(Hex(page * 256))) + Hex(page * 256)
         snd(5) = Val("&H" + Mid(stTextArr, 1, 2) + "&")
         snd(6) = Val("&H" + Mid(stTextArr, 3, 2) + "&")
         snd(7) = Val("&H" + Mid(stTextArr, 5, 2) + "&")
@@ -1515,10 +1515,10 @@ ErrHandl:
     End Function
 
     ''' <summary>
-    ''' Reads back one page by page number, using the address pageTopAdr × 256 as the erase does.
+    ''' Reads back one page by page number, using the address page × 256 as the erase does.
     ''' pErasePage must hold 256 bytes.
     ''' </summary>
-    Private Function subReadPageDataForMainCpu_ErasePage(ByVal pageTopAdr As Integer, ByRef pErasePage() As Byte) As Boolean
+    Private Function subReadPageDataForMainCpu_ErasePage(ByVal page As Integer, ByRef pErasePage() As Byte) As Boolean
         Dim snd(7) As Byte
         Dim i As Integer
         Dim stTextArr As String
@@ -1531,7 +1531,7 @@ ErrHandl:
         snd(3) = &H5 '0x05:FLASHROM 書き込み先メイン CPU
         snd(4) = &H4
 
-        stTextArr = Left("000000", Len("000000") - Len(Hex(pageTopAdr * 256))) + Hex(pageTopAdr * 256)
+        stTextArr = Left("000000", Len("000000") - Len(Hex(page * 256))) + Hex(page * 256)
         snd(5) = Val("&H" + Mid(stTextArr, 1, 2) + "&")
         snd(6) = Val("&H" + Mid(stTextArr, 3, 2) + "&")
         snd(7) = Val("&H" + Mid(stTextArr, 5, 2) + "&")

@@ -73,13 +73,13 @@ Module modFile
         End Select
 
         Dim nRow As Short
-        Dim type1 As Short
+        Dim recordType As Short
 
         Do Until IsReadComplete(strResource, strRecord, lngIndex, lngBackGetSize)
             'Checking types
-            type1 = Val("&H" & Mid(strRecord, 8, 2) & "&")
+            recordType = Val("&H" & Mid(strRecord, 8, 2) & "&")
 
-            Select Case type1
+            Select Case recordType
                 Case &H4
                     ' Type 04 record: the upper 16 bits of the address, applied as OffsetAddress *
                     ' &H10000 when a page is stored.
@@ -226,13 +226,13 @@ Err_Exception:
         End Select
 
         Dim nRow As Short
-        Dim type1 As Short
+        Dim recordType As Short
 
         Do Until IsReadComplete(strResource, strRecord, lngIndex, lngBackGetSize)
             'Checking types
-            type1 = Val("&H" & Mid(strRecord, 8, 2) & "&")
+            recordType = Val("&H" & Mid(strRecord, 8, 2) & "&")
 
-            Select Case type1
+            Select Case recordType
                 Case &H2
                     ' Type 02 extended segment address: the segment value times 16 is added to
                     ' each later record address, so 1000 gives &H10000. Type 04 records fall into

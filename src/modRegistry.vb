@@ -58,7 +58,6 @@ Module modRegistry
 			' returns False.
 			data = ipRegistry.GetSubKeyNames()
 			
-			ReDim pStrKey(UBound(data))
 			pStrKey = data
 			
 			ipRegistry.Close()

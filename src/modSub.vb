@@ -9,30 +9,30 @@ Module modSub
 	Public Function PortDetectJob(ByVal tmpTgt As Short, ByRef pStrPortName As String) As Boolean
 		Dim index As Integer
 		Dim ret As Boolean
+		Dim keyInstance() As String
 		Dim keyComPort() As String
-		Dim keyUSB() As String
 		Dim strPortName() As String
 
 		index = 0
+		ReDim keyInstance(0)
 		ReDim keyComPort(0)
-		ReDim keyUSB(0)
 		
 		strPortName = System.IO.Ports.SerialPort.GetPortNames()
 
         On Error GoTo PortDetectJob_Err
 
-        ret = modRegistry.GetRegistrySubKey(tmpTgt, PATH_REG, keyComPort)
+        ret = modRegistry.GetRegistrySubKey(tmpTgt, PATH_REG, keyInstance)
         If ret = False Then
             GoTo PortDetectJob_Quit
         End If
 
-        ret = modRegistry.GetRegistryValue(tmpTgt, PATH_REG, keyComPort, keyUSB)
+        ret = modRegistry.GetRegistryValue(tmpTgt, PATH_REG, keyInstance, keyComPort)
         If ret = False Then
             GoTo PortDetectJob_Quit
         End If
 		
 		' The first match in GetPortNames order wins, and index refers to strPortName.
-		ret = is_OK_ComPort(strPortName, keyUSB, index)
+		ret = is_OK_ComPort(strPortName, keyComPort, index)
 		If ret = False Then
 			GoTo PortDetectJob_Quit
 		Else
@@ -144,7 +144,6 @@ Err_Func:
 	Public Function ReWrite_MainCPU(ByVal tgt As Short) As Boolean
 		Dim ret As Boolean
 		Dim Status As Short
-		Dim tmp As String
 		
 		On Error GoTo Err_Func
 		
