@@ -163,11 +163,11 @@ Err_Func:
 	
 	Private Function is_OK_DeviceDescriptor(ByVal tmpTgt As Short, ByVal strDeviceDescriptor As String) As Boolean
 		
-		Dim liValue As Boolean
+		Dim ret As Boolean
 		Dim strPresetDeviceDescriptor As String
 
         strPresetDeviceDescriptor = ""
-		liValue = False
+		ret = False
 		
 		On Error GoTo Err_Func
 		
@@ -176,30 +176,30 @@ Err_Func:
 			' The transmitters share one description; the receiver and the microphone have
 			' their own.
 			Case TARGET_DWT_B01, TARGET_DWT_P01, TARGET_DWT_B01_E, TARGET_DWT_P01_E
-				liValue = True
+				ret = True
 				strPresetDeviceDescriptor = STR_DEVICE_DESCRIPTOR_TX
 				
 			Case TARGET_DWR_S01D
-				liValue = True
+				ret = True
 				strPresetDeviceDescriptor = STR_DEVICE_DESCRIPTOR_RX
 				
 			Case TARGET_DWM_01
-				liValue = True
+				ret = True
 				strPresetDeviceDescriptor = STR_DEVICE_DESCRIPTOR_MIC
 				
 			Case Else
-				liValue = False
+				ret = False
 		End Select
 		
-		If liValue = True Then
+		If ret = True Then
             ' Uses Contains rather than equality, so the stored description may carry extra text
             ' around the expected one.
             If strDeviceDescriptor.Contains(strPresetDeviceDescriptor) = False Then
-                liValue = False
+                ret = False
             End If
         End If
 		
-		is_OK_DeviceDescriptor = liValue
+		is_OK_DeviceDescriptor = ret
 		
 		Exit Function
 		
