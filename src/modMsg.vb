@@ -120,8 +120,8 @@ Module modMsg
                         msgBuff = "DWM-01 Version 1.21 Updater" & vbCrLf & vbCrLf
                 End Select
 
-                msgBuff = msgBuff & "GUI Version: 1.01" & vbCrLf & vbCrLf
-                msgBuff = msgBuff & "Date: 120529A" & vbCrLf & vbCrLf
+                msgBuff = msgBuff & "GUI Version: " & STR_GUI_VERSION & vbCrLf & vbCrLf
+                msgBuff = msgBuff & "Date: " & STR_VER_DATE & vbCrLf & vbCrLf
                 msgBuff = msgBuff & "Destination: " & strSelectDestination & vbCrLf & vbCrLf
                 ' An empty port name is printed as the word Nothing, so the line never ends blank.
                 msgBuff = msgBuff & "COM Port: "
